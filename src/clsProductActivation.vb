@@ -237,6 +237,8 @@ Public Class clsProductActivation
     'File names
     Private Const PROXYFILE As String = "ProxySettings.txt"
     Private Const LICENSEFILE As String = "License.txt"
+    'The folder that CAcmd.exe runs from, where both files live.
+    Private mApplicationPath As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c)
 
 #End Region
 
