@@ -1078,7 +1078,8 @@ Public Class clsProductActivation
         Catch notFound As System.DllNotFoundException
             ErrorMessage = FormatError("InternetActivate" _
                         , 0, "Execution Error - " & My.Settings.CA_FILECHCK_MISSING)
-        Catch pError As Exception
+            ' A refusal of the credentials has set ErrorMessage already, and the Finally block throws it.
+        Catch pError As Exception When ErrorMessage = ""
             ErrorMessage = FormatError("InternetActivate" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_30)
         Finally
@@ -1704,6 +1705,8 @@ Public Class clsProductActivation
             Return ReturnCode
         End Try
 
+        ' A proxy saved without a username has no credentials line, which leaves them unchanged.
+        If proxyCode(1) = "" Then Return True
         ' The port values are already assigned by this point, so a failure here returns False with
         ' the port fields filled in and the credentials unchanged.
         Try

@@ -61,8 +61,7 @@ Public Module modMain
                 Case "InstallLicense"
                     ReturnCode = oActivation.nInstallLicense(args(1))
                 Case "InternetActivate", "ReturnLicense"
-                    'Each run is a new process, so the proxy settings come from the proxy file. The port
-                    '  values are filled even where it has no credentials line and the read returns False.
+                    'Each run is a new process, so the proxy settings come from the proxy file.
                     oActivation.ReadProxyFile(oActivation.ProxyPort, oActivation.PortNumber _
                                               , oActivation.ProxyUsername, oActivation.ProxyPassword)
                     If Command = "InternetActivate" Then

@@ -67,7 +67,7 @@ Public Class MainTests
     End Sub
 
     <Fact>
-    Public Sub InternetActivateTakesThePortFromAProxyFileWithoutCredentials()
+    Public Sub InternetActivateTakesTheProxyFromTheProxyFile()
         Dim Output As String = ""
 
         Run(Output, "DeleteProxyFile")
@@ -76,8 +76,14 @@ Public Class MainTests
 
         'A port with no proxy host: the stand-in refuses it as a bad parameter.
         Run(Output, "SaveProxyFile", "", "8080")
+        Assert.Equal(0, Run(Output, "ReadProxyFile"))
         Assert.Equal(1, Run(Output, "InternetActivate", "LN-1"))
         Assert.Equal("InternetActivate:-2:Error:Execution Error - Bad parameter.", Output)
+
+        'Credentials need library version 593, and the refusal is what is reported.
+        Run(Output, "SaveProxyFile", "proxyhost", "8080", "user", "secret")
+        ProductActivationTests.WithLibraryVersion("592", Sub() Assert.Equal(1, Run(Output, "InternetActivate", "LN-1")))
+        Assert.EndsWith("EnterAuthenticationInformation:0:Error:Execution Error - Function not allowed.", Output)
         Run(Output, "DeleteProxyFile")
     End Sub
 
