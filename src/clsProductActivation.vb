@@ -1729,10 +1729,9 @@ Public Class clsProductActivation
 #Region "Function ReformatString"
 
     ''' <summary>
-    ''' The input length should be an exact multiple of parmBlockLength. Example: 12 characters in
-    ''' blocks of 4 with "-" gives "ABCD-EFGH-IJKL". CInt rounds to even, so 10/4 = 2.5 becomes 2
-    ''' and the last two characters are dropped, while 14/4 = 3.5 becomes 4 and the last Substring
-    ''' throws. An empty string gives an empty result. A block length of 0 makes CInt overflow.
+    ''' Example: 12 characters in blocks of 4 with "-" gives "ABCD-EFGH-IJKL". Where the length is
+    ''' not a multiple of parmBlockLength, the last block is shorter: 10 characters give
+    ''' "ABCD-EFGH-IJ". An empty string gives an empty result. A block length of 0 makes CInt overflow.
     ''' </summary>
     Public Function ReformatString(ByVal parmString As String, ByVal parmBlockLength As Short, ByVal parmDelimiter As Char) As String
         '******
@@ -1749,12 +1748,12 @@ Public Class clsProductActivation
 
 
         'Figure out how many blocks there are (less 1).
-        BlockNum = CInt(parmString.Length / parmBlockLength) - 1
+        BlockNum = CInt(Math.Ceiling(parmString.Length / parmBlockLength)) - 1
 
         'Insert the delimiters between the blocks.
         For BlockCount = 0 To BlockNum
             InputPosition = BlockCount * parmBlockLength
-            ReturnString = ReturnString & parmString.Substring(InputPosition, parmBlockLength)
+            ReturnString = ReturnString & parmString.Substring(InputPosition, Math.Min(parmBlockLength, parmString.Length - InputPosition))
             If BlockCount <> BlockNum Then
                 ReturnString = ReturnString & parmDelimiter
             End If

@@ -51,6 +51,8 @@ Public Class ProductActivationTests
 
         Assert.Equal("ABCD-EFGH-IJKL", Formatted)
         Assert.Equal("ABCDEFGHIJKL", oActivation.RemoveDelimiters(Formatted))
+        Assert.Equal("ABCD-EFGH-IJ", oActivation.ReformatString("ABCDEFGHIJ", 4, "-"c))
+        Assert.Equal("ABCD-EFGH-IJKL-MN", oActivation.ReformatString("ABCDEFGHIJKLMN", 4, "-"c))
     End Sub
 
     <Fact>
