@@ -27,8 +27,11 @@ Public Module modMain
                     ReturnParameter = oActivation.LicenseStatus
                     ReturnMessage = oActivation.LicenseSummary
                     If oActivation.PeriodType <> "" Then
-                        ReturnMessage = ReturnMessage & " " & oActivation.PeriodType & " " & oActivation.LicensePeriod _
-                            & " " & oActivation.ExpiryDate.ToShortDateString
+                        ReturnMessage = ReturnMessage & " " & oActivation.PeriodType & " " & oActivation.LicensePeriod
+                        'The uses-limited states, and a period without an end date, leave the expiry date unset.
+                        If oActivation.ExpiryDate <> Nothing Then
+                            ReturnMessage = ReturnMessage & " " & oActivation.ExpiryDate.ToShortDateString
+                        End If
                     End If
                 Case "ReturnVersion"
                     ReturnCode = oActivation.nReturnVersion()
