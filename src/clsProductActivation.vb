@@ -216,8 +216,7 @@ Public Class clsProductActivation
     Private mComputerID As String
     Private mInstallationID As String
     ''' <summary>
-    ''' Set by nReturnVersion to a dotted form such as "5.9.3". Several methods declare a local
-    ''' Integer with the same name, which hides this field inside them.
+    ''' Set by nReturnVersion to a dotted form such as "5.9.3".
     ''' </summary>
     Private mVersion As String
     Private mPortNumber As Integer = 0
@@ -643,15 +642,13 @@ Public Class clsProductActivation
         Dim ReturnCode As Integer
         Dim myProxyUsername As StringBuilder
         Dim myProxyPassword As StringBuilder
-        ' This local hides the String field of the same name. The field is still updated inside
-        ' nReturnVersion.
-        Dim mVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
-        mVersion = nReturnVersion()
+        myVersion = nReturnVersion()
         ' Library versions below 593 are refused with the function-not-allowed message before the
         ' entry point is called. The comparison is on the integer form, so 600 passes and 499 does
         ' not.
-        If mVersion < 593 Then
+        If myVersion < 593 Then
             ErrorMessage = FormatError("EnterAuthenticationInformation" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
@@ -704,10 +701,10 @@ Public Class clsProductActivation
         Dim ReturnCode As Integer
         Dim myLicenseNumber As String
         Dim myReturnCode As StringBuilder
-        Dim oVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
-        oVersion = nReturnVersion()
-        If oVersion < 593 Then
+        myVersion = nReturnVersion()
+        If myVersion < 593 Then
             ErrorMessage = FormatError("ExportLicense" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
@@ -757,11 +754,10 @@ Public Class clsProductActivation
     Public Function nGetActivationMethod() As Integer
         Dim ErrorMessage As String = ""
         Dim ReturnCode As Integer
-        Dim mVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
-        nReturnVersion()
-        mVersion = nReturnVersion()
-        If mVersion < 593 Then
+        myVersion = nReturnVersion()
+        If myVersion < 593 Then
             ErrorMessage = FormatError("GetActivationMethod" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
@@ -920,13 +916,13 @@ Public Class clsProductActivation
     Public Function nGetHostName() As Integer
         Dim ReturnCode As Integer
         Dim ErrorMessage As String = ""
-        Dim mVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
         ' Cleared before anything else. After any failure, including the version check, HostName
         ' is empty and every URL property loses its host.
         mHostName = ""
-        mVersion = nReturnVersion()
-        If mVersion < 593 Then
+        myVersion = nReturnVersion()
+        If myVersion < 593 Then
             ErrorMessage = FormatError("GetHostName" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
@@ -1386,20 +1382,20 @@ Public Class clsProductActivation
     Public Function nViewUses() As Integer
         Dim ErrorMessage As String = ""
         Dim ReturnCode As Integer
-        Dim mVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
         'Check for the DLL version.
         Try
             ' A version failure is recorded but not thrown. The version then stays 0, fails the
             ' check below, and the function-not-allowed message replaces the recorded one.
-            mVersion = nReturnVersion()
+            myVersion = nReturnVersion()
         Catch pError As Exception
             ErrorMessage = FormatError("ViewUses" _
                         , 0, "Execution Error - " & (pError.Message))
         End Try
 
         ' Only a library whose version starts with 4 may use this parameterless form.
-        If mVersion.ToString.Substring(0, 1) <> "4" Then
+        If myVersion.ToString.Substring(0, 1) <> "4" Then
             ErrorMessage = FormatError("ViewUses" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
@@ -1430,18 +1426,18 @@ Public Class clsProductActivation
     Public Function nViewUses(ByVal pUseCounter As Integer) As Integer
         Dim ErrorMessage As String = ""
         Dim ReturnCode As Integer
-        Dim MVersion As Integer = 0
+        Dim myVersion As Integer = 0
 
         'Check for the DLL version.
         Try
-            MVersion = nReturnVersion()
+            myVersion = nReturnVersion()
         Catch pError As Exception
             ErrorMessage = FormatError("ViewUses" _
                         , 0, "Execution Error - " & (pError.Message))
         End Try
 
         ' Only a library whose version starts with 5 may use this form.
-        If MVersion.ToString.Substring(0, 1) <> "5" Then
+        If myVersion.ToString.Substring(0, 1) <> "5" Then
             ErrorMessage = FormatError("ViewUses" _
                         , 0, "Execution Error - " & My.Settings.CA_CPROT_ERROR_RETURN_CODE_59)
             Throw New ApplicationException(ErrorMessage)
