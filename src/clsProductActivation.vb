@@ -675,7 +675,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("EnterAuthenticationInformation" _
                             , ReturnCode, "Execution Error")
@@ -730,7 +729,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("ExportLicense" _
                             , ReturnCode, "Execution Error")
@@ -779,7 +777,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode < 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("GetActivationMethod" _
                             , ReturnCode, "Execution Error")
@@ -836,7 +833,6 @@ Public Class clsProductActivation
 
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("DisplayInstallationID" _
                             , ReturnCode, "Execution Error")
@@ -892,7 +888,6 @@ Public Class clsProductActivation
         parmComputerID = ""
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("GetComputerID" _
                             , ReturnCode, "Execution Error")
@@ -950,7 +945,6 @@ Public Class clsProductActivation
         'Function returns errors in form of negative numbers.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("GetHostName" _
                             , ReturnCode, "Execution Error")
@@ -998,7 +992,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("InstallLicense" _
                             , ReturnCode, "Execution Error")
@@ -1093,7 +1086,6 @@ Public Class clsProductActivation
 
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("InternetActivate" _
                             , ReturnCode, "Execution Error")
@@ -1143,7 +1135,6 @@ Public Class clsProductActivation
         'Function returns errors in form of negative numbers.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("RemoveLicense" _
                             , ReturnCode, "Execution Error")
@@ -1202,7 +1193,6 @@ Public Class clsProductActivation
 
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("ReturnLicense" _
                             , ReturnCode, "Execution Error")
@@ -1293,7 +1283,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode < 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("UsesLicenseCertificate" _
                             , ReturnCode, "Execution Error")
@@ -1345,7 +1334,6 @@ Public Class clsProductActivation
         'Function returns errors.
         If ReturnCode <> 0 Then
             Dim ErrorLookupMessage As String = nErrorMessage(ReturnCode)
-            ErrorMessage = nErrorMessage(ReturnCode)
             If ErrorLookupMessage = "" Then
                 ErrorMessage = FormatError("ViewExpirationDate" _
                             , ReturnCode, "Execution Error")
