@@ -686,8 +686,6 @@ Public Class clsProductActivation
         End If
         nEnterAuthenticationInformation = ReturnCode
 
-        Exit Function
-
     End Function
 
 #End Region
@@ -1002,8 +1000,6 @@ Public Class clsProductActivation
             Throw New ApplicationException(ErrorMessage)
         End If
         nInstallLicense = ReturnCode
-
-        Exit Function
     End Function
 
 #End Region
@@ -1149,8 +1145,6 @@ Public Class clsProductActivation
         pRemovalCode = myRemovalCode.ToString
 
         nRemoveLicense = ReturnCode
-
-        Exit Function
     End Function
 
 #End Region
@@ -1294,8 +1288,6 @@ Public Class clsProductActivation
         End If
 
         nUsesLicenseCertificate = ReturnCode
-
-        Exit Function
     End Function
 
 #End Region
