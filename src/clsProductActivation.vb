@@ -696,7 +696,6 @@ Public Class clsProductActivation
                                         , ByRef pReturnCode As String) As Integer
         Dim ErrorMessage As String = ""
         Dim ReturnCode As Integer
-        Dim myLicenseNumber As String
         Dim myReturnCode As StringBuilder
         Dim myVersion As Integer = 0
 
@@ -707,12 +706,11 @@ Public Class clsProductActivation
             Throw New ApplicationException(ErrorMessage)
         End If
 
-        myLicenseNumber = pLicenseNumber
         ' The library writes the export code into this buffer. Its 250-character capacity is the
         ' room it has.
         myReturnCode = New StringBuilder(250)
         Try
-            ReturnCode = ExportLicense(myLicenseNumber, myReturnCode)
+            ReturnCode = ExportLicense(pLicenseNumber, myReturnCode)
         Catch notFound As System.DllNotFoundException
             ErrorMessage = FormatError("ExportLicense" _
                         , 0, "Execution Error - " & My.Settings.CA_FILECHCK_MISSING)
@@ -1009,56 +1007,44 @@ Public Class clsProductActivation
     Public Function nInternetActivate(ByVal pKey As String) As Integer
         Dim ErrorMessage As String = ""
 
-        Dim NonCriticalError As Boolean = False
         Dim ReturnCode As Integer
-        Dim ReturnCode1 As Integer = 0
-        Dim ReturnCode2 As Integer
-        Dim LicenseCode As String
-        Dim myPortNumber As Integer
         Dim myProxyPort As StringBuilder
-        Dim myProxyUsername As String
-        Dim myProxyPassword As String
-        Dim dComputerID As String = ""
+        Dim myComputerID As String = ""
 
         ' The computer ID is fetched and cached in mComputerID before activating. A failure here
         ' aborts before any activation attempt.
         Try
-            ReturnCode1 = nGetComputerID(dComputerID)
+            nGetComputerID(myComputerID)
         Catch pError As Exception
             ErrorMessage = FormatError("InternetActivate" _
                             , 0, "Execution Error - " & (pError.Message))
             Throw New ApplicationException(ErrorMessage)
         End Try
-        mComputerID = dComputerID
-        LicenseCode = pKey
+        mComputerID = myComputerID
         myProxyPort = New StringBuilder(mProxyPort, 100)
-        myPortNumber = mPortNumber
-        myProxyUsername = mProxyUsername
-        myProxyPassword = mProxyPassword
 
         ReturnCode = 0
-        ReturnCode2 = 0
         Try
             ' A port number above zero means the activation goes through the proxy in mProxyPort.
             ' Zero or negative passes Nothing for the proxy string.
-            If myPortNumber > 0 Then
+            If mPortNumber > 0 Then
                 ' Credentials are sent only when a username is set. The password may be empty.
-                If myProxyUsername <> "" Then
+                If mProxyUsername <> "" Then
                     'Login to proxy that requires authentication.
                     Try
                         ' This call requires library version 593 or later, so activating through a
                         ' proxy with credentials fails on older libraries.
-                        ReturnCode2 = nEnterAuthenticationInformation(myProxyUsername, myProxyPassword)
+                        nEnterAuthenticationInformation(mProxyUsername, mProxyPassword)
                     Catch pError As Exception
                         ErrorMessage = FormatError("InternetActivate" _
                                     , 0, "Execution Error - " & (pError.Message))
                         Throw New ApplicationException(ErrorMessage)
                     End Try
                 End If
-                ReturnCode = InternetActivate(LicenseCode, myProxyPort, myPortNumber)
+                ReturnCode = InternetActivate(pKey, myProxyPort, mPortNumber)
             Else
                 'No proxy server.
-                ReturnCode = InternetActivate(LicenseCode, Nothing, myPortNumber)
+                ReturnCode = InternetActivate(pKey, Nothing, mPortNumber)
             End If
         Catch notFound As System.DllNotFoundException
             ErrorMessage = FormatError("InternetActivate" _
@@ -1156,21 +1142,17 @@ Public Class clsProductActivation
     Public Function nReturnLicense(ByVal pKey As String) As Integer
         Dim ErrorMessage As String = ""
         Dim ReturnCode As Integer
-        Dim LicenseCode As String = pKey
-        Dim myPortNumber As Integer
         Dim myProxyPort As StringBuilder = New StringBuilder(mProxyPort, 100)
-
-        myPortNumber = mPortNumber
 
         'Call procedure.
         Try
             ' Same proxy rule as nInternetActivate, but no credentials are entered before the
             ' call.
-            If myPortNumber > 0 Then
+            If mPortNumber > 0 Then
                 'Return license via proxy server.
-                ReturnCode = ReturnLicense(LicenseCode, myProxyPort, myPortNumber)
+                ReturnCode = ReturnLicense(pKey, myProxyPort, mPortNumber)
             Else
-                ReturnCode = ReturnLicense(LicenseCode, Nothing, myPortNumber)
+                ReturnCode = ReturnLicense(pKey, Nothing, mPortNumber)
             End If
         Catch notFound As System.DllNotFoundException
             ErrorMessage = FormatError("ReturnLicense" _
@@ -1199,7 +1181,7 @@ Public Class clsProductActivation
 
         nReturnLicense = ReturnCode
         ' The returned key is kept as the current license number only after a zero code.
-        mLicenseNumber = LicenseCode
+        mLicenseNumber = pKey
 
     End Function
 #End Region
