@@ -1440,20 +1440,15 @@ Public Class clsProductActivation
     Public Function Decrypt(ByVal Value As String) As String
         'Based on the Encryption routines:
 
-        Dim key As Encryption.Symmetric = New Encryption.Symmetric(Encryption.Symmetric.Provider.Rijndael, True)
+        Dim cipher As Encryption.Symmetric = New Encryption.Symmetric(Encryption.Symmetric.Provider.Rijndael, True)
 
-        Dim result As Encryption.Data
-        Dim EncryptData As Encryption.Data = New Encryption.Data("<encryption-key>")
-        Dim DecryptData As Encryption.Data = New Encryption.Data()
-        Dim encrypted As Encryption.Data
+        Dim KeyData As Encryption.Data = New Encryption.Data("<encryption-key>")
+        Dim EncryptedData As Encryption.Data = New Encryption.Data()
 
-        DecryptData.Base64 = Value
+        EncryptedData.Base64 = Value
         ' A decryption failure is not caught here. ReadProxyFile relies on its own Catch to turn
         ' that into a False result.
-        encrypted = key.Decrypt(DecryptData, EncryptData)
-
-        result = encrypted
-        Return result.ToString
+        Return cipher.Decrypt(EncryptedData, KeyData).ToString
 
     End Function
 #End Region
@@ -1508,17 +1503,11 @@ Public Class clsProductActivation
     Public Function Encrypt(ByVal Value As String) As String
 
         'Based on the Encryption routines:
-        Dim key As Encryption.Symmetric = New Encryption.Symmetric(Encryption.Symmetric.Provider.Rijndael, True)
+        Dim cipher As Encryption.Symmetric = New Encryption.Symmetric(Encryption.Symmetric.Provider.Rijndael, True)
 
-        Dim result As String
-        Dim tempEncrypt As Encryption.Data
-        Dim EncryptData As Encryption.Data = New Encryption.Data("<encryption-key>")
+        Dim KeyData As Encryption.Data = New Encryption.Data("<encryption-key>")
 
-        tempEncrypt = key.Encrypt(New Encryption.Data(Value), EncryptData)
-
-        result = tempEncrypt.ToBase64
-
-        Return result
+        Return cipher.Encrypt(New Encryption.Data(Value), KeyData).ToBase64
 
     End Function
 #End Region
