@@ -1806,7 +1806,6 @@ Public Class clsProductActivation
             ff.WriteLine(parmLicenseNumber)
 
             ff.Close()
-            ReturnCode = True
         Catch e As Exception
             'Failure to create the file.
             Return ReturnCode
